@@ -379,7 +379,7 @@ Module CallbookService
     End Function
 
     ' --- FUNGSI CERDAS UNTUK MERAPIKAN GRID ---
-    Private Function RapikanGrid(ByVal grid As String) As String
+    Public Function RapikanGrid(ByVal grid As String) As String
         grid = If(grid, "").Trim().ToUpper()
 
         ' This is a 4- or 6-character Maidenhead locator, checked after upper-casing. For example

@@ -417,4 +417,32 @@ Partial Public Class FrmRadio
 
     Private uji As UjiCat
 
+    ' Test Koneksi: CatRadio.Test memblokir, jadi dijalankan di thread latar agar dialog tetap
+    ' tergambar; hasilnya ditampilkan kembali di thread UI.
+    Private Sub TestKoneksi()
+        If Not CekIsian() Then Return
+        uji = New UjiCat(DariForm())
+        btnTest.Enabled = False
+        Hasil("Menguji koneksi ke radio...", False)
+        Dim t As New Threading.Thread(Sub()
+                                          uji.Jalankan()
+                                          Try
+                                              BeginInvoke(New Action(AddressOf TestSelesai))
+                                          Catch ex As InvalidOperationException
+                                              ' Dialog sudah ditutup.
+                                          End Try
+                                      End Sub)
+        t.IsBackground = True
+        t.Start()
+    End Sub
+
+    Private Sub TestSelesai()
+        btnTest.Enabled = True
+        If uji.Pesan Is Nothing Then
+            Hasil("Berhasil! Radio menjawab: " & CatRadio.KeTeksMHz(uji.Hz) & " MHz  " & uji.Mode, False)
+        Else
+            Hasil(uji.Pesan, True)
+        End If
+    End Sub
+
 End Class
