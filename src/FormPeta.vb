@@ -137,12 +137,13 @@ Public Class FormPeta
                 g.DrawLine(If(field, penField, penSquare), 0, y, picPeta.ClientSize.Width, y)
                 If field Then g.DrawString(TeksDerajat(lat, "N", "S"), fontKecil, kuasTeks, 2, y - 14)
             Next
-            ' Nama field di pojok kiri atas tiap field.
+            ' Nama field di pojok kiri atas bagian field yang tampak.
             For fLon As Integer = CInt(Math.Floor((lonMin + 180) / 20)) To CInt(Math.Floor((lonMax + 180) / 20))
                 For fLat As Integer = CInt(Math.Floor((latMin + 90) / 10)) To CInt(Math.Floor((latMax + 90) / 10))
                     If fLon < 0 OrElse fLon > 17 OrElse fLat < 0 OrElse fLat > 17 Then Continue For
                     Dim p = KeTitik(fLat * 10 - 90 + 10, fLon * 20 - 180)
-                    g.DrawString(ChrW(AscW("A"c) + fLon) & ChrW(AscW("A"c) + fLat), fontField, kuasField, p.X + 4, p.Y + 4)
+                    g.DrawString(ChrW(AscW("A"c) + fLon) & ChrW(AscW("A"c) + fLat), fontField, kuasField,
+                                 Math.Max(p.X, 0) + 4, Math.Max(p.Y, 0) + 4)
                 Next
             Next
         End Using

@@ -10,6 +10,8 @@ Public Class FrmKegiatan
     Public Property KegiatanTerpilihCallsignOperator As String = ""
     Public Property KegiatanTerpilihGrid As String = ""
 
+    Private idDipilih As Long = -1   ' baris yang dipilih setelah daftar dimuat ulang
+
     Public Sub New()
         Me.Text = "Pilih Kegiatan"
         Me.ClientSize = New Size(640, 440)
@@ -45,6 +47,7 @@ Public Class FrmKegiatan
         dgvKegiatan.Size = New Size(596, 205)
         TemaKayu.GayaTabel(dgvKegiatan)
         AddHandler dgvKegiatan.SelectionChanged, AddressOf IsiDariBaris
+        AddHandler dgvKegiatan.DataBindingComplete, AddressOf AturDaftar
         AddHandler dgvKegiatan.CellDoubleClick, Sub(s, ev)
                                                     If ev.RowIndex >= 0 Then btnPilih.PerformClick()
                                                 End Sub
@@ -75,9 +78,15 @@ Public Class FrmKegiatan
         Me.Controls.AddRange(New Control() {btnBaru, btnUbah, btnHapus, btnPilih, btnBatal})
     End Sub
 
-    ' Isi tabel dari database (terbaru dulu), lalu pilih baris dengan Id itu bila ada.
-    Private Sub MuatDaftar(idDipilih As Long)
+    ' Isi tabel dari database (terbaru dulu); baris dengan Id itu dipilih bila ada.
+    Private Sub MuatDaftar(id As Long)
+        idDipilih = id
         dgvKegiatan.DataSource = Database.GetKegiatanList()
+        AturDaftar()
+    End Sub
+
+    ' Kolom baru ada setelah tabel terikat, jadi ini dijalankan lagi pada DataBindingComplete.
+    Private Sub AturDaftar()
         Dim judul As New Dictionary(Of String, String) From {
             {"NamaKegiatan", "Kegiatan"}, {"CallsignStasiun", "Stasiun"}, {"CallsignOperator", "Operator"},
             {"GridLocator", "Grid"}, {"TanggalDibuat", "Dibuat"}}
