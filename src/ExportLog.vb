@@ -40,7 +40,11 @@ Module ExportLog
             FieldAdif(sb, "TIME_ON", Angka(Teks(r, "WaktuUTC")))
             FieldAdif(sb, "BAND", Teks(r, "Band"))
             FieldAdif(sb, "FREQ", Teks(r, "Freq"))
-            FieldAdif(sb, "MODE", Teks(r, "Mode"))
+            ' FT4 dan PSK31 adalah submode ADIF dari MFSK dan PSK.
+            Dim mode As String = Teks(r, "Mode")
+            Dim induk As String = If(mode = "FT4", "MFSK", If(mode = "PSK31", "PSK", ""))
+            FieldAdif(sb, "MODE", If(induk = "", mode, induk))
+            FieldAdif(sb, "SUBMODE", If(induk = "", "", mode))
             FieldAdif(sb, "RST_SENT", Teks(r, "RSTSent"))
             FieldAdif(sb, "RST_RCVD", Teks(r, "RSTRcvd"))
             FieldAdif(sb, "STX", Teks(r, "SerialSent"))
@@ -67,10 +71,11 @@ Module ExportLog
         End Select
     End Function
 
-    ' Frekuensi dalam kHz dari nilai MHz tersimpan; tanpa frekuensi, kode band Cabrillo.
+    ' Frekuensi HF (di bawah 30 MHz) dalam kHz dari nilai MHz tersimpan; tanpa frekuensi atau
+    ' dari 50 MHz ke atas, kode band Cabrillo.
     Private Function FrekCabrillo(freq As String, band As String) As String
         Dim hz As Long = CatRadio.DariTeks(freq)
-        If hz > 0 Then Return Math.Round(hz / 1000.0).ToString(CultureInfo.InvariantCulture)
+        If hz > 0 AndAlso hz < 30000000 Then Return Math.Round(hz / 1000.0).ToString(CultureInfo.InvariantCulture)
         Select Case band.ToLower()
             Case "160m" : Return "1800"
             Case "80m" : Return "3500"

@@ -323,7 +323,7 @@ Partial Public Class FrmRadio
         If proto = "YAESU747" Then
             Hasil("4800 baud tetap. Kabel USB-TTL 5V ke colokan CAT 6-pin DIN (+ resistor 5,6k pin 2 ke GND).", False)
         Else
-            Hasil("Baud rate & alamat di atas = setelan pabrik. Samakan dengan menu radio.", False)
+            Hasil("Baud rate && alamat di atas = setelan pabrik. Samakan dengan menu radio.", False)
         End If
     End Sub
 
@@ -331,7 +331,7 @@ Partial Public Class FrmRadio
         Dim proto = CatProtocols.Codes(Math.Max(0, cboProtokol.SelectedIndex))
         Dim pakai = Not (proto = "NONE")
         lblCiv.Visible = (proto = "ICOM")
-        txtCiv.Visible = lblCiv.Visible
+        txtCiv.Visible = (proto = "ICOM")
         ' With NONE, everything except model and protocol is disabled.
         For Each c As Control In New Control() {cboPort, cboBaud, cboStop, chkDtr, chkRts, chkIkut, chkQsy,
                                   cboPoll, btnTest}

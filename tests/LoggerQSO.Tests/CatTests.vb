@@ -46,6 +46,16 @@ Public Class CatTests
     End Sub
 
     <Fact>
+    Public Sub DialogRadioMenampilkanAlamatCivTersimpan()
+        Call New CatSettings With {.Protocol = "ICOM", .Model = "IC-718", .Port = "COM7", .CivAddress = &H5E}.Simpan()
+        Using dlg As New FrmRadio
+            dlg.Show()
+            Assert.True(Semua(Of TextBox)(dlg).Single(Function(t) t.Text = "5E").Visible)
+        End Using
+        File.Delete(CatSettings.FileIni)
+    End Sub
+
+    <Fact>
     Public Sub BandDanModeDariRadio()
         Assert.Equal("160m", CatRadio.KeBand(1800000))
         Assert.Equal("160m", CatRadio.KeBand(2000000))

@@ -15,6 +15,8 @@ Public Class EksporTests
         Dim a = Kegiatan("Lomba")
         Qso(a, "YD3XYZ", "20m", "CW", "2026-12-15", "09:30:00", "14.025", "OI62AB", "José")
         Qso(a, "YC2ABC", "40m", "SSB", "2026-12-15", "07:11:05", freq:="")
+        Qso(a, "YB2FT", "40m", "FT4", "2026-12-15", "10:00:00")
+        Qso(a, "YB3PSK", "10m", "PSK31", "2026-12-15", "11:00:00")
         Dim berkas = Path.Combine(folder, "log.adi")
         ExportLog.EksporAdif(a, "yb1tes", "oi33aw", berkas)
 
@@ -23,7 +25,10 @@ Public Class EksporTests
         Assert.Contains("<PROGRAMID:14>SYRENIX Logger", isi.Substring(0, eoh))
         Dim rekaman = isi.Substring(eoh + 5).Split({"<EOR>"}, StringSplitOptions.None).
                       Where(Function(x) x.Trim() <> "").ToList()
-        Assert.Equal(2, rekaman.Count)
+        Assert.Equal(4, rekaman.Count)
+        Assert.Contains("<MODE:4>MFSK <SUBMODE:3>FT4 ", rekaman(2))
+        Assert.Contains("<MODE:3>PSK <SUBMODE:5>PSK31 ", rekaman(3))
+        Assert.DoesNotContain("<SUBMODE:", rekaman(1))
 
         Assert.Contains("<CALL:6>YC2ABC ", rekaman(0))
         Assert.Contains("<QSO_DATE:8>20261215 ", rekaman(0))
@@ -44,7 +49,7 @@ Public Class EksporTests
         Dim a = Kegiatan("Lomba")
         ' mode logger, frekuensi tersimpan, band -> mode dan frekuensi Cabrillo
         Dim kasus = {({"SSB", "14,074", "20m", "PH", "14074"}), ({"AM", "", "2m", "PH", "144"}),
-                     ({"FM", "145.5", "2m", "FM", "145500"}), ({"CW", "7.0212", "40m", "CW", "7021"}),
+                     ({"FM", "145.5", "2m", "FM", "144"}), ({"CW", "7.0212", "40m", "CW", "7021"}),
                      ({"RTTY", "", "80m", "RY", "3500"}), ({"FT8", "7074", "40m", "DG", "7074"}),
                      ({"FT4", "", "23cm", "DG", "1.2G"}), ({"PSK31", "28.120", "10m", "DG", "28120"})}
         For i = 0 To kasus.Length - 1
