@@ -1,14 +1,9 @@
-' Hasil pencarian callsign di Callbook (lokal atau online).
+' Hasil pencarian callsign di Callbook (lokal atau online): HasilDx dengan data izin dan alamat.
 Public Class CallbookResult
+    Inherits HasilDx
 
-    Public Ditemukan As Boolean
-    Public Callsign As String = ""
-    Public Nama As String = ""
     Public Provinsi As String = ""
-    Public Kota As String = ""
-    Public Grid As String = ""
     Public Alamat As String = ""
-    Public Sumber As String = ""
     Public Tingkat As String = ""
     Public StatusIzin As String = ""
     Public MasaBerlaku As String = ""
