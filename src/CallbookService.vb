@@ -438,8 +438,8 @@ Module CallbookService
             End Try
         Next
 
-        If kontenCSV Is Nothing Then
-            ' This is reached only when the last attempt threw.
+        If urlTerpakai = "" Then
+            ' No server gave a full CSV: the last one threw or answered too short.
             Throw New Exception("Server callbook tidak bisa dihubungi" & If(errAkhir IsNot Nothing, ": " & errAkhir.Message, "."))
         End If
 

@@ -238,9 +238,9 @@ Public Class FrmCallbook
             lblTingkatHasil.Text = Isi(hasil.Tingkat)
             lblStatusIzinHasil.Text = Isi(hasil.StatusIzin)
             lblMasaBerlakuHasil.Text = Isi(hasil.MasaBerlaku)
-            ' Red only when a status is present and lacks "AKTIF"; an empty status keeps the
-            ' normal colour.
-            lblStatusIzinHasil.ForeColor = If(Not String.IsNullOrEmpty(hasil.StatusIzin) AndAlso Not hasil.StatusIzin.ToUpper.Contains("AKTIF"), Color.DarkRed, WarnaBiruTua)
+            ' Red only when a status is present and does not start with "AKTIF" ("TIDAK AKTIF" is
+            ' red); an empty status keeps the normal colour.
+            lblStatusIzinHasil.ForeColor = If(Not String.IsNullOrEmpty(hasil.StatusIzin) AndAlso Not hasil.StatusIzin.Trim.ToUpper.StartsWith("AKTIF"), Color.DarkRed, WarnaBiruTua)
             lblSumberHasil.Text = hasil.Sumber
 
             lblStatus.ForeColor = Color.DarkGreen

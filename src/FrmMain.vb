@@ -603,6 +603,8 @@ Public Class FrmMain
                 gridStasiun = dlg.KegiatanTerpilihGrid
                 lblKegiatanNama.Text = kegiatanNama
                 lblCallsignInfo.Text = "Stasiun: " & callsignStasiun & "  |  Op: " & callsignOperator & "  |  Grid: " & gridStasiun
+                ' An edit left open belongs to the previous activity, so it is dropped.
+                If idSedangDiedit <> -1 Then BersihkanFormSetelahSimpan()
                 MuatLog()
             Else
                 ' Cancelling on first start (kegiatanId still -1) closes the main form. Cancelling
@@ -725,9 +727,9 @@ Public Class FrmMain
             If kota <> "" Then txtKotaLawan.Text = kota
             ' Grid-square otomatis dari callbook bila belum diisi.
             If String.IsNullOrWhiteSpace(gridLawanTersimpan) Then gridLawanTersimpan = hasil.Grid
-            ' An empty licence status is accepted. Only a non-empty status without "AKTIF" in it
-            ' is flagged.
-            If Not String.IsNullOrEmpty(hasil.StatusIzin) AndAlso Not hasil.StatusIzin.ToUpper().Contains("AKTIF") Then
+            ' An empty licence status is accepted. Only a non-empty status that does not start with
+            ' "AKTIF" is flagged, so "TIDAK AKTIF" is flagged too.
+            If Not String.IsNullOrEmpty(hasil.StatusIzin) AndAlso Not hasil.StatusIzin.Trim().ToUpper().StartsWith("AKTIF") Then
                 lblStatusCallbook.ForeColor = Color.DarkOrange
                 lblStatusCallbook.Text = "PERHATIAN: status izin " & hasil.StatusIzin
             Else
@@ -884,9 +886,11 @@ Public Class FrmMain
         If idSedangDiedit <> -1 Then
             ' -------------------- MODE EDIT: perbarui baris QSO --------------------
             Try
+                ' The QSO keeps its logged date and time; only the fields in the form change.
+                Dim lama As DataRow = Database.GetQsoById(idSedangDiedit)
                 Database.UpdateQso(idSedangDiedit, cs, band, txtFreq.Text.Trim, "",
                        modeQSO, "", "",
-                       DateTime.UtcNow.ToString("yyyy-MM-dd"), DateTime.UtcNow.ToString("HH:mm:ss"),
+                       Convert.ToString(lama("TanggalUTC")), Convert.ToString(lama("WaktuUTC")),
                        txtRstTx.Text.Trim, txtRstRx.Text.Trim, lblSerialTx.Text.Trim, txtSerialRcvd.Text.Trim,
                        gridLawanTersimpan, txtNamaLawan.Text.Trim, txtProvinsiLawan.Text.Trim,
                        txtCatatan.Text.Trim, txtKotaLawan.Text.Trim)

@@ -387,7 +387,8 @@ Public Class CatRadio
             Do
                 Dim awal As Integer = AwalFrame(pool)
                 If awal < 0 Then
-                    pool.Clear()
+                    ' A trailing FE may be the first preamble byte of a frame still arriving.
+                    pool.RemoveRange(0, If(pool.Count > 0 AndAlso pool(pool.Count - 1) = &HFE, pool.Count - 1, pool.Count))
 
                     Exit Do
 

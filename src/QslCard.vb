@@ -388,10 +388,11 @@ Public Module QslCard
 
         ' Callsign diperkecil bila Judul2 dan SubJudul sama-sama diisi
         Dim adaLogo As Boolean = (s.Judul2 <> "" AndAlso s.SubJudul <> "")
-        TeksTimbul(g, d.StasiunCall,
-                   New Font("Arial Black", If(adaLogo, 88, 98), FontStyle.Bold, GraphicsUnit.Pixel),
-                   krem, Color.FromArgb(150, 0, 0, 0),
-                   xTeks, yh, lebarTeks)
+        Using fCall As New Font("Arial Black", If(adaLogo, 88, 98), FontStyle.Bold, GraphicsUnit.Pixel)
+            TeksTimbul(g, d.StasiunCall, fCall,
+                       krem, Color.FromArgb(150, 0, 0, 0),
+                       xTeks, yh, lebarTeks)
+        End Using
         yh += If(adaLogo, 104, 114)
         If s.Judul1 <> "" Then
             Using fj As New Font("Georgia", 34, FontStyle.Bold Or FontStyle.Italic, GraphicsUnit.Pixel)
@@ -428,8 +429,9 @@ Public Module QslCard
 
         ' --- 5. Bagian bawah: To Radio + callsign tujuan ---
         Dim yb As Integer = rPanel.Bottom + 26
-        Using fto As New Font("Georgia", 32, FontStyle.Italic, GraphicsUnit.Pixel)
-            g.DrawString("To Radio", fto, New SolidBrush(Color.FromArgb(130, 88, 48)),
+        Using fto As New Font("Georgia", 32, FontStyle.Italic, GraphicsUnit.Pixel),
+              brTo As New SolidBrush(Color.FromArgb(130, 88, 48))
+            g.DrawString("To Radio", fto, brTo,
                          area.X + 60, yb + 30)
         End Using
 
@@ -478,18 +480,19 @@ Public Module QslCard
             GambarQr(g, kaki, IsiQr(d, s))
             ' Teks "scan verify" di sebelah kiri QR
             Using fScan As New Font("Segoe UI", 15, FontStyle.Bold, GraphicsUnit.Pixel)
-                Using sfScan As New StringFormat()
+                Using sfScan As New StringFormat(), brScan As New SolidBrush(Color.FromArgb(150, 110, 70))
                     sfScan.Alignment = StringAlignment.Far
                     sfScan.LineAlignment = StringAlignment.Center
                     g.DrawString("SCAN" & Environment.NewLine & "VERIFY", fScan,
-                                 New SolidBrush(Color.FromArgb(150, 110, 70)),
+                                 brScan,
                                  New RectangleF(kaki.X - 90, kaki.Y, 82, kaki.Height), sfScan)
                 End Using
             End Using
         End If
-        Using fc As New Font("Segoe UI", 19, FontStyle.Regular, GraphicsUnit.Pixel)
+        Using fc As New Font("Segoe UI", 19, FontStyle.Regular, GraphicsUnit.Pixel),
+              brCap As New SolidBrush(Color.FromArgb(150, 110, 70))
             Dim cap As String = "QSL Card dibuat dengan SYRENIX Logger · EVVOVEL"
-            g.DrawString(cap, fc, New SolidBrush(Color.FromArgb(150, 110, 70)),
+            g.DrawString(cap, fc, brCap,
                          area.X + 58, area.Bottom - 50)
         End Using
 
@@ -728,12 +731,13 @@ Public Module QslCard
         End Using
 
         ' Callsign tujuan
-        Using fsm As New Font("Segoe UI", 30, FontStyle.Regular, GraphicsUnit.Pixel)
+        Using fsm As New Font("Segoe UI", 30, FontStyle.Regular, GraphicsUnit.Pixel),
+              brSm As New SolidBrush(Color.FromArgb(110, 75, 40))
             g.DrawString(d.StasiunCall & "  confirming QSO with",
-                         fsm, New SolidBrush(Color.FromArgb(110, 75, 40)), kartu.X + 30, kartu.Y + 26)
+                         fsm, brSm, kartu.X + 30, kartu.Y + 26)
         End Using
-        Using fke As New Font("Arial Black", 70, FontStyle.Bold, GraphicsUnit.Pixel)
-            g.DrawString(d.KeCall, fke, New SolidBrush(tua), kartu.X + 24, kartu.Y + 62)
+        Using fke As New Font("Arial Black", 70, FontStyle.Bold, GraphicsUnit.Pixel), brKe As New SolidBrush(tua)
+            g.DrawString(d.KeCall, fke, brKe, kartu.X + 24, kartu.Y + 62)
             If d.Nama <> "" Then
                 Using fn As New Font("Segoe UI", 28, FontStyle.Italic, GraphicsUnit.Pixel)
                     Dim lb As Single = kartu.X + 40 +
@@ -882,6 +886,7 @@ Public Module QslCard
         End If
         Using jalurTeks As New GraphicsPath()
             jalurTeks.AddString(teks, famili, CInt(gaya), ukuran, New PointF(0, 0), StringFormat.GenericTypographic)
+            famili.Dispose()
             Dim b As RectangleF = jalurTeks.GetBounds()
             ' The text is only ever scaled down. Bounds 1400 px wide with maks 1000 give k ≈
             ' 0.714.

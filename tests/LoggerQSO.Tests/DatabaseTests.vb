@@ -60,6 +60,21 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub UpdateDiJendelaUtamaMenjagaTanggalDanJamQso()
+        Dim a = Kegiatan("Lomba A")
+        Dim id = Qso(a, "YC2ABC", "40m", "SSB", nama:="Budi")
+        Using utama As New FrmMain
+            DenganDialog(Sub() utama.Show(), Sub(f) If TypeOf f Is FrmKegiatan Then Tekan(f, "PILIH"))
+            Semua(Of DataGridView)(utama).Single().ContextMenuStrip.Items(0).PerformClick()
+            Semua(Of TextBox)(utama).Single(Function(t) t.Text = "Budi").Text = "Budi Santoso"
+            Tekan(utama, "UPDATE")
+        End Using
+        Dim r = Database.GetQsoById(id)
+        Assert.Equal("Budi Santoso", r("Nama"))
+        Assert.Equal(("2026-12-15", "07:11:05"), (CStr(r("TanggalUTC")), CStr(r("WaktuUTC"))))
+    End Sub
+
+    <Fact>
     Public Sub HapusKegiatanIkutMenghapusQsonya()
         Dim a = Kegiatan("Lomba A"), b = Kegiatan("Lomba B")
         Qso(a, "YC2ABC", "40m", "SSB")
