@@ -2,15 +2,15 @@ Imports System.Text.RegularExpressions
 
 Public Class FrmCallbook
 
-    Private ReadOnly WarnaBiruTua As Color = TemaKayu.Tua
-    Private ReadOnly WarnaBiruMuda As Color = TemaKayu.Panel
+    Private ReadOnly WarnaTua As Color = TemaKayu.Tua
+    Private ReadOnly WarnaPanel As Color = TemaKayu.Panel
 
     Public Sub New()
         Me.Text = "Callbook"
         Me.Width = 480
         Me.Height = 560
-        Me.StartPosition = Windows.Forms.FormStartPosition.CenterParent
-        Me.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
+        Me.StartPosition = FormStartPosition.CenterParent
+        Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False : Me.MinimizeBox = False
         TemaKayu.Pasang(Me)
         tmrDebounce.Interval = 500
@@ -24,8 +24,8 @@ Public Class FrmCallbook
             .Text = "  Cari Callsign"
             .Location = New Point(15, 15)
             .Size = New Size(430, 90)
-            .BackColor = WarnaBiruMuda
-            .ForeColor = WarnaBiruTua
+            .BackColor = WarnaPanel
+            .ForeColor = WarnaTua
             .Font = New Font(Me.Font, FontStyle.Bold)
             AddHandler .Paint, AddressOf GambarBorderTegas
         End With
@@ -59,8 +59,8 @@ Public Class FrmCallbook
             .Text = "  Hasil"
             .Location = New Point(15, 115)
             .Size = New Size(430, 280)
-            .BackColor = WarnaBiruMuda
-            .ForeColor = WarnaBiruTua
+            .BackColor = WarnaPanel
+            .ForeColor = WarnaTua
             .Font = New Font(Me.Font, FontStyle.Bold)
             AddHandler .Paint, AddressOf GambarBorderTegas
         End With
@@ -155,7 +155,7 @@ Public Class FrmCallbook
         lblIsi.Location = New Point(120, y)
         lblIsi.AutoSize = True
         lblIsi.Font = New Font(Me.Font, FontStyle.Bold)
-        lblIsi.ForeColor = WarnaBiruTua
+        lblIsi.ForeColor = WarnaTua
         ' Long values wrap at 290 px so they stay inside the 430 px group box.
         lblIsi.MaximumSize = New Size(290, 0)
         parent.Controls.Add(lblIsi)
@@ -170,7 +170,7 @@ Public Class FrmCallbook
         Dim xTeks As Integer = TextRenderer.MeasureText(ctrl.Text, ctrl.Font).Width + 8
         Dim xAwalRowongan As Integer = 8
         Dim xAkhirRowongan As Integer = xAwalRowongan + xTeks
-        Using pnBorder As New Pen(WarnaBiruTua, 1.2F)
+        Using pnBorder As New Pen(WarnaTua, 1.2F)
             ' Width - 2 and Height - 2 keep the 1.2 px lines inside the control's edges.
             e.Graphics.DrawLine(pnBorder, 1, ctrl.Height - 2, 1, yl) 'Garis vertikal KIRI                    |_
             e.Graphics.DrawLine(pnBorder, ctrl.Width - 2, yl, ctrl.Width - 2, ctrl.Height - 2) 'KANAN    _|
@@ -240,7 +240,7 @@ Public Class FrmCallbook
             lblMasaBerlakuHasil.Text = Isi(hasil.MasaBerlaku)
             ' Red only when a status is present and does not start with "AKTIF" ("TIDAK AKTIF" is
             ' red); an empty status keeps the normal colour.
-            lblStatusIzinHasil.ForeColor = If(Not String.IsNullOrEmpty(hasil.StatusIzin) AndAlso Not hasil.StatusIzin.Trim.ToUpper.StartsWith("AKTIF"), Color.DarkRed, WarnaBiruTua)
+            lblStatusIzinHasil.ForeColor = If(Not String.IsNullOrEmpty(hasil.StatusIzin) AndAlso Not hasil.StatusIzin.Trim.ToUpper.StartsWith("AKTIF"), Color.DarkRed, WarnaTua)
             lblSumberHasil.Text = hasil.Sumber
 
             lblStatus.ForeColor = Color.DarkGreen
@@ -263,7 +263,7 @@ Public Class FrmCallbook
         If gridBaru <> "" Then
             ' Maidenhead form: two field letters A-R, two digits, then an optional subsquare pair
             ' A-X, e.g. OI33 or OI33AW; input is already uppercase.
-            If Not System.Text.RegularExpressions.Regex.IsMatch(gridBaru, "^[A-R]{2}[0-9]{2}([A-X]{2})?$") Then
+            If Not Regex.IsMatch(gridBaru, "^[A-R]{2}[0-9]{2}([A-X]{2})?$") Then
                 MessageBox.Show("Format Grid Locator tidak valid." & vbCrLf &
                                 "Contoh benar: OI33 atau OI33AW.",
                                 "Grid Locator", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -300,7 +300,7 @@ Public Class FrmCallbook
 
     ''' <summary>
     ''' Tombol "Update Data dari Server" minta data callbook terbaru ke server,
-    ''' lalu info waktu sync terakhir ditampilkan lewat CallbookService.InfoSyncTerakhir.
+    ''' lalu info sumber & isi sync terakhir ditampilkan lewat CallbookService.InfoSyncTerakhir.
     ''' </summary>
     Private Sub btnSyncServer_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSyncServer.Click
         ' Disabled during the blocking call so the sync cannot be started twice.
@@ -312,12 +312,12 @@ Public Class FrmCallbook
         lblSyncStatus.Refresh()
         Me.Cursor = Cursors.WaitCursor
         Try
-            Dim dipulihkan As Integer = CallbookService.SinkronCallbookDariServer()
+            Dim jumlahSinkron As Integer = CallbookService.SinkronCallbookDariServer()
             lblSyncStatus.ForeColor = Color.DarkGreen
             ' "#,0" groups thousands with the current culture's separator, e.g. 12345 becomes
             ' 12,345 or 12.345.
-            lblSyncStatus.Text = "Berhasil! " & dipulihkan.ToString("#,0") & " callsign tersinkron ke database lokal." & vbCrLf &
-                 CallbookService.InfoSyncTerakhir                'Info waktu sync terakhir
+            lblSyncStatus.Text = "Berhasil! " & jumlahSinkron.ToString("#,0") & " callsign tersinkron ke database lokal." & vbCrLf &
+                 CallbookService.InfoSyncTerakhir                'Info sumber & isi sync terakhir
         Catch ex As Exception
             lblSyncStatus.ForeColor = Color.DarkRed
             lblSyncStatus.Text = "Gagal sync: " & ex.Message

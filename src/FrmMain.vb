@@ -389,7 +389,7 @@ Public Class FrmMain
 
         AddHandler lblCreditLink.Click, Sub(s, v)
                                             Try
-                                                System.Diagnostics.Process.Start("https://www.galdenia.example/")
+                                                Process.Start("https://www.galdenia.example/")
                                             Catch ex As Exception
                                                 MessageBox.Show("Browser tidak bisa dibuka: " & ex.Message, "SYRENIX Logger", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                             End Try
@@ -436,10 +436,10 @@ Public Class FrmMain
             ' A column already claimed by an earlier entry is not relabelled or moved again.
             If kolom IsNot Nothing AndAlso Not ditampilkan.Contains(kolom) Then
                 kolom.HeaderText = baris(0)
-                Dim leba As Integer = CInt(baris(1))
-                If leba > 0 Then
+                Dim lebar As Integer = CInt(baris(1))
+                If lebar > 0 Then
                     kolom.AutoSizeMode = DataGridViewAutoSizeColumnMode.None
-                    kolom.Width = leba
+                    kolom.Width = lebar
                 Else
                     kolom.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
                     ' Fill columns share the width left by the fixed ones in the ratio 200:150:90
@@ -721,7 +721,7 @@ Public Class FrmMain
             txtNamaLawan.Text = hasil.Nama
             txtProvinsiLawan.Text = hasil.Provinsi
             ' A null city is turned into "" so the comparisons below never see Nothing.
-            Dim kota As String = hasil.Kota : If kota Is Nothing Then kota = ""
+            Dim kota As String = If(hasil.Kota, "")
             ' Kota kosong: ambil dari Callbook Lokal.
             If kota = "" Then kota = Database.GetKotaCallbook(cs)
             If kota <> "" Then txtKotaLawan.Text = kota
@@ -1139,15 +1139,15 @@ Public Class FrmMain
         d.Freq = TeksKolom(r, "Freq", "Frekuensi")
         d.Mode = TeksKolom(r, "Mode").ToUpper()
         d.Rst = TeksKolom(r, "RSTSent", "RstTx")
-        Dim uk As Object = NilaiKolom(r, "TanggalUTC", "Tanggal", "QsoDate", "QSO_DATE", "Date", "TglUtc")
-        If TypeOf uk Is DateTime Then
-            d.Tanggal = CDate(uk).ToString("yyyy-MM-dd")
+        Dim tgl As Object = NilaiKolom(r, "TanggalUTC", "Tanggal", "QsoDate", "QSO_DATE", "Date", "TglUtc")
+        If TypeOf tgl Is DateTime Then
+            d.Tanggal = CDate(tgl).ToString("yyyy-MM-dd")
         Else
-            Dim angka As String = System.Text.RegularExpressions.Regex.Replace(Convert.ToString(uk), "[^0-9]", "")
+            Dim angka As String = System.Text.RegularExpressions.Regex.Replace(Convert.ToString(tgl), "[^0-9]", "")
             ' Non-digits are stripped first, so stored text like "yyyy-MM-dd", "yyyy/MM/dd" or
             ' "yyyyMMdd" all give eight leading digits read as year, month, day. With fewer than
             ' eight digits the stored text is shown unchanged, and a null column gives "".
-            d.Tanggal = If(angka.Length >= 8, angka.Substring(0, 4) & "-" & angka.Substring(4, 2) & "-" & angka.Substring(6, 2), Convert.ToString(uk))
+            d.Tanggal = If(angka.Length >= 8, angka.Substring(0, 4) & "-" & angka.Substring(4, 2) & "-" & angka.Substring(6, 2), Convert.ToString(tgl))
         End If
         Dim jam As Object = NilaiKolom(r, "WaktuUTC", "Waktu", "TimeOn", "TIME_ON", "Jam", "JamUtc", "Time")
         If TypeOf jam Is DateTime Then

@@ -314,20 +314,20 @@ Public Module QslCard
             End Using
 
             ' Dua lapis bukit siluet
-            Dim biruMan As Color = Color.FromArgb(52, 26, 18)     ' coklat tua hampir hitam
+            Dim warnaSiluet As Color = Color.FromArgb(52, 26, 18)     ' coklat tua hampir hitam
             ' lapis belakang (samar)
             Using br As New SolidBrush(Color.FromArgb(150, 90, 40, 30))
                 g.FillPolygon(br, Bukit(rPanel, 70, 0.006, 1.2))
             End Using
             ' lapis depan
-            Using br As New SolidBrush(biruMan)
+            Using br As New SolidBrush(warnaSiluet)
                 g.FillPolygon(br, Bukit(rPanel, 38, 0.011, 0.3))
             End Using
             ' The right logo occupies the same corner, so the tower is drawn only when no logo is
             ' present.
             If logoKanan Is Nothing Then
                 ' Kanan bawah: siluet menara + halo cahaya
-                GambarMenara(g, New PointF(rPanel.Right - 170, rPanel.Bottom - 26), 196, biruMan)
+                GambarMenara(g, New PointF(rPanel.Right - 170, rPanel.Bottom - 26), 196, warnaSiluet)
             End If
 
             ' The clip is restored before the frame is drawn. Otherwise the outer half of the 3 px
@@ -376,24 +376,24 @@ Public Module QslCard
         Dim warnaJudul As Color = Color.FromArgb(250, 228, 190)
 
         ' Baris logo teks (Logo1 · Logo2), dilewati bila keduanya kosong
-        Dim logoKiri As String = String.Join("  ·  ",
+        Dim teksLogo As String = String.Join("  ·  ",
             New String() {s.Logo1, s.Logo2}.Where(Function(t) t <> "").Select(Function(t) t.ToUpper()))
-        If logoKiri <> "" Then
+        If teksLogo <> "" Then
             Using fl As New Font("Segoe UI", 22, FontStyle.Bold, GraphicsUnit.Pixel)
-                TulisPas(g, logoKiri, fl, warnaJudul,
+                TulisPas(g, teksLogo, fl, warnaJudul,
                          New RectangleF(xTeks + 6, yh, lebarTeks, 30))
             End Using
             yh += 26
         End If
 
         ' Callsign diperkecil bila Judul2 dan SubJudul sama-sama diisi
-        Dim adaLogo As Boolean = (s.Judul2 <> "" AndAlso s.SubJudul <> "")
-        Using fCall As New Font("Arial Black", If(adaLogo, 88, 98), FontStyle.Bold, GraphicsUnit.Pixel)
+        Dim callsignDiperkecil As Boolean = (s.Judul2 <> "" AndAlso s.SubJudul <> "")
+        Using fCall As New Font("Arial Black", If(callsignDiperkecil, 88, 98), FontStyle.Bold, GraphicsUnit.Pixel)
             TeksTimbul(g, d.StasiunCall, fCall,
                        krem, Color.FromArgb(150, 0, 0, 0),
                        xTeks, yh, lebarTeks)
         End Using
-        yh += If(adaLogo, 104, 114)
+        yh += If(callsignDiperkecil, 104, 114)
         If s.Judul1 <> "" Then
             Using fj As New Font("Georgia", 34, FontStyle.Bold Or FontStyle.Italic, GraphicsUnit.Pixel)
                 TulisPas(g, s.Judul1, fj, emas,
@@ -461,12 +461,12 @@ Public Module QslCard
                         tua, emas)
 
         ' Pesan penutup
-        Dim lbKl As Single = (area.Width - 112) - If(s.TampilQr, 200, 0)
+        Dim lebarPesan As Single = (area.Width - 112) - If(s.TampilQr, 200, 0)
         Using fsis As New Font("Georgia", 38, FontStyle.Bold Or FontStyle.Italic, GraphicsUnit.Pixel)
             ' The fixed opening is always written, so an empty Pesan still leaves "Confirming our
             ' QSO.".
             TulisPas(g, "Confirming our QSO.  " & d.Pesan, fsis, tua,
-                     New RectangleF(area.X + 56, area.Bottom - 122, lbKl, 56))
+                     New RectangleF(area.X + 56, area.Bottom - 122, lebarPesan, 56))
         End Using
 
         ' --- 6. Cap stempel merah ---
@@ -708,11 +708,11 @@ Public Module QslCard
             Dim lebarMaks As Single = xKanan - xKiri
             Dim baris As Single = 30
             ' baris logo teks (Logo1 · Logo2)
-            Dim logoKiri1 As String = String.Join("  ·  ",
+            Dim teksLogo As String = String.Join("  ·  ",
                 New String() {s.Logo1, s.Logo2}.Where(Function(t) t <> "").Select(Function(t) t.ToUpper()))
             ' Each row starts at the previous row's drawn bottom plus a gap. Rows therefore stack
             ' by actual glyph bounds, not by font size.
-            If logoKiri1 <> "" Then baris = TeksGaris(g, logoKiri1, "Segoe UI", FontStyle.Bold, 30, xKiri, baris, Color.FromArgb(206, 22, 32), Color.White, 6, lebarMaks).Bottom + 16
+            If teksLogo <> "" Then baris = TeksGaris(g, teksLogo, "Segoe UI", FontStyle.Bold, 30, xKiri, baris, Color.FromArgb(206, 22, 32), Color.White, 6, lebarMaks).Bottom + 16
             baris = TeksGaris(g, d.StasiunCall, "Arial Black", FontStyle.Bold, 96, xKiri, baris, Color.FromArgb(252, 244, 226), tua, 10, lebarMaks).Bottom + 16
             If s.Judul1 <> "" Then baris = TeksGaris(g, s.Judul1, "Georgia", FontStyle.Bold Or FontStyle.Italic, 44, xKiri, baris, Color.FromArgb(232, 184, 72), tua, 7, lebarMaks).Bottom + 8
             If s.Judul2 <> "" Then baris = TeksGaris(g, s.Judul2, "Georgia", FontStyle.Bold Or FontStyle.Italic, 34, xKiri, baris, Color.FromArgb(232, 184, 72), tua, 6, lebarMaks).Bottom + 8
@@ -841,8 +841,8 @@ Public Module QslCard
 
     Public Function PathLogoKanan() As String
         ' File logo kanan "qsl_logo.png" di folder program; "" bila tidak ada.
-        Dim ikutkerja As String = Path.Combine(Application.StartupPath, "qsl_logo.png")
-        If File.Exists(ikutkerja) Then Return ikutkerja
+        Dim f As String = Path.Combine(Application.StartupPath, "qsl_logo.png")
+        If File.Exists(f) Then Return f
         Return ""
     End Function
 
