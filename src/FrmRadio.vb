@@ -8,34 +8,34 @@ Partial Public Class FrmRadio
     ' Preset model radio umum di komunitas Indonesia:
     ' model, protokol, alamat CI-V (0 = tak berlaku), baud pabrik.
     Private Shared ReadOnly Preset As Object()() = {
-        New Object() {"IC-7300", "ICOM", &H94, 19200},
-        New Object() {"IC-705", "ICOM", &HA4, 19200},
-        New Object() {"IC-7610", "ICOM", &H98, 19200},
-        New Object() {"IC-9700", "ICOM", &HA2, 19200},
-        New Object() {"IC-7100", "ICOM", &H88, 19200},
-        New Object() {"IC-7000", "ICOM", &H70, 19200},
-        New Object() {"IC-7200", "ICOM", &H76, 19200},
-        New Object() {"IC-7410", "ICOM", &H80, 19200},
-        New Object() {"IC-7600", "ICOM", &H7A, 19200},
-        New Object() {"IC-746PRO", "ICOM", &H66, 9600},
-        New Object() {"IC-756PRO III", "ICOM", &H6E, 9600},
-        New Object() {"IC-718", "ICOM", &H5E, 9600},
-        New Object() {"FT-991 / FT-991A", "YAESU", 0, 38400},
-        New Object() {"FT-891", "YAESU", 0, 38400},
-        New Object() {"FT-710", "YAESU", 0, 38400},
-        New Object() {"FTDX10", "YAESU", 0, 38400},
-        New Object() {"FTDX101", "YAESU", 0, 38400},
-        New Object() {"FTDX3000", "YAESU", 0, 38400},
-        New Object() {"FT-450 / FT-450D", "YAESU", 0, 4800},
-        New Object() {"FT-817 / FT-818", "YAESU5", 0, 9600},
-        New Object() {"FT-857 / FT-897", "YAESU5", 0, 9600},
-        New Object() {"FT-80C", "YAESU747", 0, 4800},
-        New Object() {"FT-747GX", "YAESU747", 0, 4800},
-        New Object() {"TS-590S / SG", "KENWOOD", 0, 115200},
-        New Object() {"TS-890 / TS-990", "KENWOOD", 0, 115200},
-        New Object() {"TS-480", "KENWOOD", 0, 57600},
-        New Object() {"TS-2000", "KENWOOD", 0, 57600},
-        New Object() {"Elecraft K3 / KX3 / KX2", "KENWOOD", 0, 38400},
+        New Object() {"IC-7300", CatProtocols.Icom, &H94, 19200},
+        New Object() {"IC-705", CatProtocols.Icom, &HA4, 19200},
+        New Object() {"IC-7610", CatProtocols.Icom, &H98, 19200},
+        New Object() {"IC-9700", CatProtocols.Icom, &HA2, 19200},
+        New Object() {"IC-7100", CatProtocols.Icom, &H88, 19200},
+        New Object() {"IC-7000", CatProtocols.Icom, &H70, 19200},
+        New Object() {"IC-7200", CatProtocols.Icom, &H76, 19200},
+        New Object() {"IC-7410", CatProtocols.Icom, &H80, 19200},
+        New Object() {"IC-7600", CatProtocols.Icom, &H7A, 19200},
+        New Object() {"IC-746PRO", CatProtocols.Icom, &H66, 9600},
+        New Object() {"IC-756PRO III", CatProtocols.Icom, &H6E, 9600},
+        New Object() {"IC-718", CatProtocols.Icom, &H5E, 9600},
+        New Object() {"FT-991 / FT-991A", CatProtocols.YaesuNew, 0, 38400},
+        New Object() {"FT-891", CatProtocols.YaesuNew, 0, 38400},
+        New Object() {"FT-710", CatProtocols.YaesuNew, 0, 38400},
+        New Object() {"FTDX10", CatProtocols.YaesuNew, 0, 38400},
+        New Object() {"FTDX101", CatProtocols.YaesuNew, 0, 38400},
+        New Object() {"FTDX3000", CatProtocols.YaesuNew, 0, 38400},
+        New Object() {"FT-450 / FT-450D", CatProtocols.YaesuNew, 0, 4800},
+        New Object() {"FT-817 / FT-818", CatProtocols.YaesuOld, 0, 9600},
+        New Object() {"FT-857 / FT-897", CatProtocols.YaesuOld, 0, 9600},
+        New Object() {"FT-80C", CatProtocols.Yaesu747, 0, 4800},
+        New Object() {"FT-747GX", CatProtocols.Yaesu747, 0, 4800},
+        New Object() {"TS-590S / SG", CatProtocols.Kenwood, 0, 115200},
+        New Object() {"TS-890 / TS-990", CatProtocols.Kenwood, 0, 115200},
+        New Object() {"TS-480", CatProtocols.Kenwood, 0, 57600},
+        New Object() {"TS-2000", CatProtocols.Kenwood, 0, 57600},
+        New Object() {"Elecraft K3 / KX3 / KX2", CatProtocols.Kenwood, 0, 38400},
         New Object() {"Lainnya (atur manual)", "", 0, 0}
     }
 
@@ -285,12 +285,12 @@ Partial Public Class FrmRadio
         Dim c = DariForm()
         ' With protocol NONE, port and CI-V checks are skipped, so the settings can be saved
         ' without a radio.
-        If c.Protocol = "NONE" Then Return True
+        If c.Protocol = CatProtocols.None Then Return True
         If c.Port.Length = 0 Then
             Hasil("Pilih Port COM radio dulu.", True)
             Return False
         End If
-        If c.Protocol = "ICOM" Then
+        If c.Protocol = CatProtocols.Icom Then
             Dim n As Integer
             ' The text is parsed again here because DariForm silently drops a bad address, and its
             ' result cannot tell bad input from the default.
@@ -317,10 +317,10 @@ Partial Public Class FrmRadio
         If CInt(m(2)) > 0 Then txtCiv.Text = CInt(m(2)).ToString("X2")
         PilihTeks(cboBaud, m(3).ToString(), "9600")
         ' YAESU5, YAESU747 dan FT-450: stop bit 2.
-        Dim dua = proto = "YAESU5" OrElse proto = "YAESU747" OrElse
+        Dim dua = proto = CatProtocols.YaesuOld OrElse proto = CatProtocols.Yaesu747 OrElse
                   cboModel.Text.StartsWith("FT-450")
         PilihTeks(cboStop, If(dua, "2", "1"), "1")
-        If proto = "YAESU747" Then
+        If proto = CatProtocols.Yaesu747 Then
             Hasil("4800 baud tetap. Kabel USB-TTL 5V ke colokan CAT 6-pin DIN (+ resistor 5,6k pin 2 ke GND).", False)
         Else
             Hasil("Baud rate && alamat di atas = setelan pabrik. Samakan dengan menu radio.", False)
@@ -329,9 +329,9 @@ Partial Public Class FrmRadio
 
     Private Sub AturTampil()
         Dim proto = CatProtocols.Codes(Math.Max(0, cboProtokol.SelectedIndex))
-        Dim pakai = Not (proto = "NONE")
-        lblCiv.Visible = (proto = "ICOM")
-        txtCiv.Visible = (proto = "ICOM")
+        Dim pakai = Not (proto = CatProtocols.None)
+        lblCiv.Visible = (proto = CatProtocols.Icom)
+        txtCiv.Visible = (proto = CatProtocols.Icom)
         ' With NONE, everything except model and protocol is disabled.
         For Each c As Control In New Control() {cboPort, cboBaud, cboStop, chkDtr, chkRts, chkIkut, chkQsy,
                                   cboPoll, btnTest}

@@ -10,7 +10,7 @@ Public Class CatRadio
     ' --- Thread polling dan antrian QSY
     Private thread As System.Threading.Thread
     Private running As Boolean
-    Private ReadOnly qsyQueue As New System.Collections.Concurrent.ConcurrentQueue(Of Long)
+    Private ReadOnly qsyQueue As New ConcurrentQueue(Of Long)
     ' Alamat CI-V milik PC (controller).
     Private Const IcomPc As Byte = &HE0
 
@@ -68,7 +68,7 @@ Public Class CatRadio
         Connected = False
     End Sub
 
-    Public Sub Dispose() Implements System.IDisposable.Dispose
+    Public Sub Dispose() Implements IDisposable.Dispose
         [Stop]()
     End Sub
 
@@ -97,7 +97,7 @@ Public Class CatRadio
                     Thread.Sleep(200)
                     i += 1
                 Loop While i <= 1
-                Return "Port terbuka, tapi radio tidak menjawab. " & Diagnosa(radio.lastRx) & vbCrLf & "Cek: baud rate sama dengan setting di radio, " & If(settings.Protocol = "ICOM", "alamat CI-V benar, CI-V Transceive ON, ", "") & "kabel CAT/USB terpasang, radio menyala."
+                Return "Port terbuka, tapi radio tidak menjawab. " & Diagnosa(radio.lastRx) & vbCrLf & "Cek: baud rate sama dengan setting di radio, " & If(settings.Protocol = CatProtocols.Icom, "alamat CI-V benar, CI-V Transceive ON, ", "") & "kabel CAT/USB terpasang, radio menyala."
             Catch eLock As UnauthorizedAccessException
                 Return "Port " & settings.Port & " sedang dipakai program lain (N1MM, WSJT-X, Flrig, dll)." & vbCrLf & "Tutup program itu dulu."
             Catch ex As Exception
@@ -289,11 +289,11 @@ Public Class CatRadio
         hz = 0
         mode = ""
         Select Case cfg.Protocol
-            Case "ICOM" : Return IcomPoll(hz, mode)
-            Case "KENWOOD" : Return AsciiPoll(False, hz, mode)
-            Case "YAESU" : Return AsciiPoll(True, hz, mode)
-            Case "YAESU5" : Return Yaesu5Poll(hz, mode)
-            Case "YAESU747" : Return Yaesu747Poll(hz, mode)
+            Case CatProtocols.Icom : Return IcomPoll(hz, mode)
+            Case CatProtocols.Kenwood : Return AsciiPoll(False, hz, mode)
+            Case CatProtocols.YaesuNew : Return AsciiPoll(True, hz, mode)
+            Case CatProtocols.YaesuOld : Return Yaesu5Poll(hz, mode)
+            Case CatProtocols.Yaesu747 : Return Yaesu747Poll(hz, mode)
         End Select
         Return False
 
@@ -305,20 +305,20 @@ Public Class CatRadio
         Select Case cfg.Protocol
             ' Five bytes carry ten digits, least significant pair first. Example: 14,074,000 Hz
             ' becomes 00 40 07 14 00. The reply is not checked.
-            Case "ICOM"
+            Case CatProtocols.Icom
                 ' Hz ke BCD 10-digit, byte awal = digit terkecil.
                 IcomExchange(5, ToBcdLE(hz, 5), 400)
-            Case "KENWOOD"
+            Case CatProtocols.Kenwood
                 TulisAscii("FA" & hz.ToString("D11") & ";")
-            Case "YAESU"
+            Case CatProtocols.YaesuNew
                 ' The width follows the last FA reply. Until one arrives, 9 digits are sent.
                 TulisAscii("FA" & hz.ToString("D" & yaesuDigits.ToString()) & ";")
-            Case "YAESU747"
+            Case CatProtocols.Yaesu747
                 ' The FT-747 takes 10 Hz steps, so the units digit is dropped. Example: 14,074,000
                 ' Hz becomes 00 74 40 01, sent with command 0A.
                 Dim b747() As Byte = ToBcdLE(hz \ 10, 4)
                 TulisPelan(New Byte() {b747(0), b747(1), b747(2), b747(3), &HA})
-            Case "YAESU5"
+            Case CatProtocols.YaesuOld
                 ' Same 10 Hz steps, in big-endian order. Example: 14,074,000 Hz becomes 01 40 74
                 ' 00, sent with command 01.
                 Dim b5() As Byte = ToBcdBE(hz \ 10, 4)
@@ -346,7 +346,7 @@ Public Class CatRadio
             mode = IcomMode(m(0))
         Else
             ' Gagal baca mode: pakai yang terakhir jika ada
-            mode = If(LastMode IsNot Nothing, LastMode, "")
+            mode = If(LastMode, "")
         End If
         Return hz > 0
 
@@ -517,7 +517,7 @@ Public Class CatRadio
         Else
 
             ' Baca mode gagal, pakai yang terakhir jika ada
-            mode = If(LastMode IsNot Nothing, LastMode, "")
+            mode = If(LastMode, "")
         End If
         Return hz > 0
 
