@@ -8,7 +8,7 @@ Module CallbookService
     Private ReadOnly DomainBackup As String = "https://radio-backup.example/aa/proxy.php?callsign="
     
     ' Menambahkan &ajax=1 agar server tidak mengembalikan tabel HTML penuh,
-    ' tapi langsung data kotanya saja (A Jax).
+    ' tapi langsung data kotanya saja (AJAX).
     Private ReadOnly UrlDetail() As String = {
     "https://callbook.example/1xy/index.php?ajax=1&callsign=",
     "https://lookup2.callbook.example/lookup.php?callsign=",
@@ -17,7 +17,6 @@ Module CallbookService
 
     Public InfoSyncTerakhir As String = ""
 
-    ' --- RUTIN SEARCH ONLINE FAIL-SAFE ---
     ' ===================== PENCARIAN & SINKRONISASI =====================
 
     ' Pembaca nilai yang aman (null-safe) dari hasil JSON.
@@ -73,7 +72,6 @@ Module CallbookService
             ' BacaInfoIzin changes hasilLokal in place, so its return value is not needed here.
             BacaInfoIzin(hasilLokal)
 
-            ' [ZONA PERBAIKAN SILENT UPDATE]
             ' Jika data lokal kurang lengkap (Kota, Grid, Tingkat atau Status kosong), 
             ' diam-diam ambil sisanya dari server online tanpa menimpa data yang ada.
             If hasilLokal.Kota = "" OrElse hasilLokal.Grid = "" OrElse hasilLokal.Tingkat = "" OrElse hasilLokal.StatusIzin = "" Then
@@ -129,7 +127,6 @@ Module CallbookService
         ' This is reached only when the callsign has no local row.
         Dim hasilOnline = CariCallsignOnline(callsign)
 
-        ' [SINKRONISASI OTOMATIS SAAT DATABASE KOSONG]
         If hasilOnline.Ditemukan Then
             Dim detail = AmbilDetailOnline(callsign)
             If detail IsNot Nothing Then
@@ -152,11 +149,7 @@ Module CallbookService
     End Function
 
     Private Function CariCallsignOnline(ByVal callsign As String) As CallbookResult
-        Dim hasil As New CallbookResult()
-        hasil.Callsign = callsign
-        hasil.Ditemukan = False
-
-        hasil = AmbilDariEndpoint(DomainUtama & Uri.EscapeDataString(callsign),
+        Dim hasil As CallbookResult = AmbilDariEndpoint(DomainUtama & Uri.EscapeDataString(callsign),
                                   callsign, "ONLINE (callbook.example)")
         If hasil.Ditemukan Then Return hasil
 
@@ -229,7 +222,7 @@ Module CallbookService
         Return r("Kota").ToString().Trim()
     End Function
 
-    ' --- 3. SUB-ROUTINE PENGAMBIL DETAIL KOTA (CERDAS BERLAPIS) ---
+    ' Detail callsign (kota, grid, izin) dari beberapa server, saling melengkapi.
     Public Function AmbilDetailOnline(ByVal callsign As String) As Dictionary(Of String, String)
         Dim hasilAkhir As Dictionary(Of String, String) = Nothing
 
@@ -260,7 +253,7 @@ Module CallbookService
         Return hasilAkhir
     End Function
 
-    ' Private Function BACA DATA JSON
+    ' Membaca detail JSON dari satu server.
     Private Function AmbilDetailDari(ByVal urlDasar As String, ByVal callsign As String) As Dictionary(Of String, String)
         Try
             ' Memaksa penggunaan protokol TLS 1.2 agar aman dan diterima oleh server HTTPS modern
@@ -277,24 +270,19 @@ Module CallbookService
 
             Dim jsonData As String
             Using response As WebResponse = request.GetResponse()
-                Using reader As StreamReader = New StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8)
+                Using reader As StreamReader = New StreamReader(response.GetResponseStream(), Encoding.UTF8)
                     jsonData = reader.ReadToEnd()
                 End Using
             End Using
 
-            ' ============================================================
-            ' SERIALISASI JSON MANUAL MURNI (Tanpa External DLL / Tembus def:-Stable)
             ' Memanfaatkan System.Web.Script.Serialization bawaan Framework .NET
-            ' ============================================================
             Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
             Dim json As Dictionary(Of String, Object) = serializer.Deserialize(Of Dictionary(Of String, Object))(jsonData)
 
             If json Is Nothing Then Return Nothing
 
-            ' ============================================================
-            ' NORMALISASI FORMAT LAMA & BARU (Backward-Compatibility)
-            ' ============================================================
-            ' 1. Format jenis proxy detail root response: {"status": "exists", "message": {...}}
+            ' Normalisasi format lama & baru.
+            ' Format jenis proxy detail root response: {"status": "exists", "message": {...}}
             ' Jika format lama mengembalikan "error":"Not Found", deteksi dan tolak.
             If json.ContainsKey("error") Then Return Nothing
 
@@ -378,7 +366,7 @@ Module CallbookService
         Return h
     End Function
 
-    ' --- FUNGSI CERDAS UNTUK MERAPIKAN GRID ---
+    ' Merapikan grid locator Maidenhead.
     Public Function RapikanGrid(ByVal grid As String) As String
         grid = If(grid, "").Trim().ToUpper()
 
@@ -402,7 +390,7 @@ Module CallbookService
         Return kota
     End Function
 
-    ' --- ROUTINE SINKRONISASI CSV (DENGAN PEMBERSIH SPASI OTOMATIS) ---
+    ' Sinkronisasi callbook dari file CSV server (spasi tiap kolom dibersihkan).
     Public Function SinkronCallbookDariServer() As Integer
         ' Server utama menyajikan data LENGKAP (callsign;nama;provinsi;kota;grid).
         ' File CSV kedua dipertahankan sebagai sumber cadangan jika server utama
@@ -418,7 +406,7 @@ Module CallbookService
 
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-        ' --- 1. AMBIL FILE CSV DARI SERVER (fail-over jika server utama emosi) ---
+        ' Ambil file CSV dari server (fail-over jika server utama gagal).
         For Each urlCandidate As String In kandidatUrl
             Try
                 Using client As New WebClient()
@@ -448,7 +436,7 @@ Module CallbookService
         Dim barisCsv() As String = kontenCSV.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         If barisCsv.Length = 0 Then Return 0
 
-        ' --- 2. PETAKAN KOLOM BERDASARKAN HEADER ---
+        ' Petakan kolom berdasarkan header.
         ' Indeks default disesuaikan dengan format lama; header file akan membetulkan letaknya.
         Dim idxCallsign As Integer = 0
         Dim idxNama As Integer = 1
@@ -471,7 +459,7 @@ Module CallbookService
             Next
         End If
 
-        ' --- 3. BACA SEMUA BARIS CSV (PEMBERSIH SPASI ADA DI SINI) ---
+        ' Baca semua baris CSV; spasi tiap kolom dibersihkan di sini.
         Dim amanKe As Func(Of List(Of String), Integer, String) =
     Function(kol As List(Of String), i As Integer) As String
         ' An out-of-range index, either -1 or a short row, yields "" instead of throwing.
